@@ -95,7 +95,7 @@ Public Module Host
                         End Using
                     End If
                 Case Else
-                    If Not edits Then Throw New System.Exception("Unknown command: " & name)
+                    If Not Commands.ContainsKey(name) Then Throw New System.Exception("Unknown command: " & name)
                     Commands(name).Invoke(Activator.CreateInstance(Commands(name).DeclaringType), Nothing)
             End Select
             doc.OnCommand(If(Cancelled, "cancel", "end"), name)
