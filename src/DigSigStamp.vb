@@ -343,7 +343,7 @@ Public Class DSOverruleBag
         ''' </summary>
         Private Function DBMODProxy(ByVal db As Database) As Boolean
             Dim doc As Document = Application.DocumentManager.GetDocument(db)
-            If doc.UserData.Contains(MyCommands.DictName) Then
+            If doc IsNot Nothing AndAlso doc.UserData.Contains(MyCommands.DictName) Then
                 Return False
             Else
                 Return True

@@ -87,6 +87,17 @@ Public Class HostTests
     End Sub
 
     <Fact>
+    Public Sub MarkedReferenceOfDatabaseWithoutDocumentDrawsPlaceholder()
+        Session("INSERT EMPTY 0 0" & vbLf & "DIGSIGSTAMP" & vbLf & "EMPTY" & vbLf & "EMPTY")
+        Dim db As Database = ActiveDocument.Database
+        Session("")
+        Dim wd As New Autodesk.AutoCAD.GraphicsInterface.WorldDraw()
+        wd.Context.Database = db
+        Dim table As BlockTable = db.TransactionManager.StartOpenCloseTransaction().GetObject(db.BlockTableId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
+        Assert.True(New BlockReference(Nothing, table("*Model_Space")).WorldDraw(wd))
+    End Sub
+
+    <Fact>
     Public Sub PlotOfUnchangedSignedDrawingPrintsStampOnce()
         Dim output As String = Session("OPEN {0}" & vbLf & "PLOT" & vbLf & "{3}" & vbLf & "REGEN")
         Assert.Contains(Subject, File.ReadAllText(Plot))
