@@ -87,7 +87,7 @@ Public Class HostTests
     End Sub
 
     <Fact>
-    Public Sub MarkedReferenceOfDatabaseWithoutDocumentDrawsPlaceholder()
+    Public Sub MarkedReferenceOfDatabaseWithoutDocumentDraws()
         Session("INSERT EMPTY 0 0" & vbLf & "DIGSIGSTAMP" & vbLf & "EMPTY" & vbLf & "EMPTY")
         Dim db As Database = ActiveDocument.Database
         Session("")
