@@ -173,21 +173,21 @@ Public Class DSOverruleBag
             Dim brThumb As BlockReference = Nothing
             Dim brRes As Boolean = True 'Return 'Continue'
             Dim myBlockReference As BlockReference = CType(drawable, BlockReference)
-            Dim ntPoint As ObjectId
-            Dim ntBlock As ObjectId
+            Dim stampBlockId As ObjectId
+            Dim placeholderBlockId As ObjectId
 
             Dim db As Database = wd.Context.Database
             If db IsNot Nothing Then
                 Dim nodData As ResultBuffer = MyCommands.GetNODData(db)
                 If nodData IsNot Nothing Then
-                    ntPoint = CType(nodData.AsArray()(0).Value, ObjectId)
-                    ntBlock = CType(nodData.AsArray()(1).Value, ObjectId)
+                    stampBlockId = CType(nodData.AsArray()(0).Value, ObjectId)
+                    placeholderBlockId = CType(nodData.AsArray()(1).Value, ObjectId)
                 End If
             End If
 
             ' Unset ids stay ObjectId.Null, so missing dictionary data or a missing database
             ' falls back to the normal drawing.
-            If (ntPoint = ObjectId.Null) Or (ntBlock = ObjectId.Null) Then
+            If (stampBlockId = ObjectId.Null) Or (placeholderBlockId = ObjectId.Null) Then
                 Return MyBase.WorldDraw(drawable, wd)
             End If
 
@@ -200,12 +200,12 @@ Public Class DSOverruleBag
                         If Siginfo Is Nothing Then
                             ' No usable signature, so the placeholder block is drawn in the
                             ' stamp's place.
-                            brThumb = New BlockReference(New Point3d(0, 0, 0), ntBlock)
+                            brThumb = New BlockReference(New Point3d(0, 0, 0), placeholderBlockId)
                         Else
                             'Draw block with stamp instance
-                            brThumb = New BlockReference(New Point3d(0, 0, 0), ntPoint)
+                            brThumb = New BlockReference(New Point3d(0, 0, 0), stampBlockId)
                             Dim block As BlockTableRecord = _
-                                DirectCast(ts.GetObject(ntPoint, OpenMode.ForRead), BlockTableRecord)
+                                DirectCast(ts.GetObject(stampBlockId, OpenMode.ForRead), BlockTableRecord)
                             If block.HasAttributeDefinitions Then
                                 For Each objId As ObjectId In block
                                     If objId.ObjectClass = RXObject.GetClass(GetType(AttributeDefinition)) Then
