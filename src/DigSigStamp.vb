@@ -196,8 +196,8 @@ Public Class DSOverruleBag
                 If db IsNot Nothing Then
                     ' Objects are only read; the commit just closes the transaction.
                     Using ts As Transaction = db.TransactionManager.StartOpenCloseTransaction()
-                        Dim Siginfo As SigInfo = GetSigInfo(db, wd.Context.IsPlotGeneration)
-                        If Siginfo Is Nothing Then
+                        Dim mySig As SigInfo = GetSigInfo(db, wd.Context.IsPlotGeneration)
+                        If mySig Is Nothing Then
                             ' No usable signature, so the placeholder block is drawn in the
                             ' stamp's place.
                             brThumb = New BlockReference(New Point3d(0, 0, 0), placeholderBlockId)
@@ -223,7 +223,7 @@ Public Class DSOverruleBag
                                             End With
 
                                             Dim bDontRender As Boolean = False
-                                            With Siginfo
+                                            With mySig
                                                 Select Case attDef.Tag
                                                     Case "CERTISSUER"
                                                         CType(attRef, DBText).TextString = .certIssuer
