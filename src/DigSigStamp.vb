@@ -400,10 +400,10 @@ Public Class MyPlugin
     ''' </summary>
     Friend Shared ReadOnly Property OverruleClassType As Type
         Get
-            Return mOruleClassType
+            Return mOverruleClassType
         End Get
     End Property
-    Private Shared mOruleClassType As Type = GetType(Autodesk.AutoCAD.DatabaseServices.BlockReference)
+    Private Shared mOverruleClassType As Type = GetType(Autodesk.AutoCAD.DatabaseServices.BlockReference)
 
     '-------------------------------------------------------------------------
     '-- Implement Initialize & Terminate methods of IExtensionApplication
@@ -412,7 +412,7 @@ Public Class MyPlugin
 
         Global.DigSigStamp.DemandLoading.RegistryUpdate.RegisterForDemandLoading()
 
-        mOruleClassType = GetType(Autodesk.AutoCAD.DatabaseServices.BlockReference)
+        mOverruleClassType = GetType(Autodesk.AutoCAD.DatabaseServices.BlockReference)
         ' The guard keeps a second Initialize from registering a second overrule bag.
         If mOverrules Is Nothing Then
             mOverrules = New DSOverruleBag(RXObject.GetClass(OverruleClassType))
