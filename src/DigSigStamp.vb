@@ -145,7 +145,7 @@ Public Class DSOverruleBag
         ''' Nothing becomes the same placeholder that Validate uses for strings. The text
         ''' follows the current culture's default DateTime format.
         ''' </summary>
-        Public Function AdskTimeToDateTime(ByVal theTime As AdskSystemTime) As String
+        Public Function AdskTimeToString(ByVal theTime As AdskSystemTime) As String
             If theTime Is Nothing Then
                 Return "<Not set>"
             End If
@@ -241,16 +241,16 @@ Public Class DSOverruleBag
                                                         CType(attRef, DBText).TextString = .certComment
 
                                                     Case "CERTNOTBEFORE"
-                                                        CType(attRef, DBText).TextString = AdskTimeToDateTime(.certNotBefore)
+                                                        CType(attRef, DBText).TextString = AdskTimeToString(.certNotBefore)
 
                                                     Case "CERTEXPIRES"
-                                                        CType(attRef, DBText).TextString = AdskTimeToDateTime(.certExpires)
+                                                        CType(attRef, DBText).TextString = AdskTimeToString(.certExpires)
 
                                                     Case "CERTTIMESERVER"
                                                         CType(attRef, DBText).TextString = .certTimeServer
 
                                                     Case "CERTTIMESTAMP"
-                                                        CType(attRef, DBText).TextString = AdskTimeToDateTime(.certTimeStamp)
+                                                        CType(attRef, DBText).TextString = AdskTimeToString(.certTimeStamp)
 
                                                     ' Definitions with other tags are not drawn, so the
                                                     ' stamp block may carry extra definitions without
