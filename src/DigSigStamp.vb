@@ -150,12 +150,12 @@ Public Class DSOverruleBag
                 Return "<Not set>"
             End If
 
-            Dim sigTime As New DateTime(CType(theTime.Year, Integer), _
-                                        CType(theTime.Month, Integer), _
-                                        CType(theTime.Day, Integer), _
-                                        CType(theTime.Hour, Integer), _
-                                        CType(theTime.Minutes, Integer), _
-                                        CType(theTime.Seconds, Integer))
+            Dim sigTime As New DateTime(theTime.Year, _
+                                        theTime.Month, _
+                                        theTime.Day, _
+                                        theTime.Hour, _
+                                        theTime.Minutes, _
+                                        theTime.Seconds)
             Return sigTime.ToString()
         End Function
 
@@ -216,41 +216,41 @@ Public Class DSOverruleBag
                                         ' Using block.
                                         Using attRef As New AttributeReference
                                             With attRef
-                                                attRef.SetDatabaseDefaults()
+                                                .SetDatabaseDefaults()
                                                 ' Using the marked reference's transform puts the
                                                 ' text where the stamp block is drawn.
-                                                attRef.SetAttributeFromBlock(attDef, myBlockReference.BlockTransform)
+                                                .SetAttributeFromBlock(attDef, myBlockReference.BlockTransform)
                                             End With
 
                                             Dim bDontRender As Boolean = False
                                             With mySig
                                                 Select Case attDef.Tag
                                                     Case "CERTISSUER"
-                                                        CType(attRef, DBText).TextString = .certIssuer
+                                                        attRef.TextString = .certIssuer
 
                                                     Case "CERTEMAIL"
-                                                        CType(attRef, DBText).TextString = .certEmail
+                                                        attRef.TextString = .certEmail
 
                                                     Case "CERTSN"
-                                                        CType(attRef, DBText).TextString = .certSN
+                                                        attRef.TextString = .certSN
 
                                                     Case "CERTSUBJECT"
-                                                        CType(attRef, DBText).TextString = .certX500
+                                                        attRef.TextString = .certX500
 
                                                     Case "CERTCOMMENT"
-                                                        CType(attRef, DBText).TextString = .certComment
+                                                        attRef.TextString = .certComment
 
                                                     Case "CERTNOTBEFORE"
-                                                        CType(attRef, DBText).TextString = AdskTimeToString(.certNotBefore)
+                                                        attRef.TextString = AdskTimeToString(.certNotBefore)
 
                                                     Case "CERTEXPIRES"
-                                                        CType(attRef, DBText).TextString = AdskTimeToString(.certExpires)
+                                                        attRef.TextString = AdskTimeToString(.certExpires)
 
                                                     Case "CERTTIMESERVER"
-                                                        CType(attRef, DBText).TextString = .certTimeServer
+                                                        attRef.TextString = .certTimeServer
 
                                                     Case "CERTTIMESTAMP"
-                                                        CType(attRef, DBText).TextString = AdskTimeToString(.certTimeStamp)
+                                                        attRef.TextString = AdskTimeToString(.certTimeStamp)
 
                                                     ' Definitions with other tags are not drawn, so the
                                                     ' stamp block may carry extra definitions without
